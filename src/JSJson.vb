@@ -225,7 +225,7 @@ Public Module JSJson
                 End If
                 ' "" means no sub path. A string sub path is split on "." and appended; any other
                 ' value is appended as one key.
-                If varJsonSubPath <> "" Then
+                If CStr(varJsonSubPath) <> "" Then
                     '追加対象の配列があればくっつける
                     If VarType(varJsonSubPath) = VariantType.String Then
                         aryJsonSubPath = Split(varJsonSubPath, ".")
@@ -328,7 +328,7 @@ Public Module JSJson
                 Else
                     aryJsonPath = {varJsonPath}
                 End If
-                If varJsonSubPath <> "" Then
+                If CStr(varJsonSubPath) <> "" Then
                     If VarType(varJsonSubPath) = VariantType.String Then
                         aryJsonSubPath = Split(varJsonSubPath, ".")
                         i = UBound(aryJsonPath) + 1
@@ -623,13 +623,16 @@ Public Module JSJson
                             If IsProperty(objPath, varPath(J)) Then
                                 objBase = CallByName(objPath, CStr(varPath(J)), VbGet)
                             Else
-                                objBase = SetValueSingleFromJSJson(objPath, varPath)
+                                ' Creates the missing levels, then walks down one of them, so
+                                ' objPath ends as the parent of the last key.
+                                SetValueSingleFromJSJson(objPath, varPath)
+                                objBase = CallByName(objPath, CStr(varPath(J)), VbGet)
                             End If
                             ' Clearing each entry after it is walked matters because
                             ' SetValueSingleFromJSJson gets the whole key array and skips entries
                             ' that are Nothing. vbNullString is Nothing, so only levels not yet
-                            ' walked get created.
-                            varPath(J) = vbNullString
+                            ' walked get created. The last entry is kept as the key to assign.
+                            If J < UBound(varPath) Then varPath(J) = vbNullString
                         Next
                     End If
                 Next
@@ -652,7 +655,7 @@ Public Module JSJson
                     Else
                         If Not IsArray(varPath) Then
                             If IsJsonArray(objPath) Then
-                                objDocument.push(objPath, varValue)
+                                objDocument.push(objPath, varPath, varValue)
                             Else
                                 CallByName(objPath, CStr(varPath), VbLet, varValue)
                             End If

@@ -111,4 +111,21 @@ Public Class JSJsonTests
         Assert.Equal(New Date(1, 1, 1, 0, 0, 1), JsTicksToDateTime(1000))
         Assert.Equal(86400000L, DateTimeToJsTicks(New Date(1970, 1, 2)))
     End Sub
+
+    <Fact>
+    Public Sub SetsIndexSegmentsAndTakesKeySubPaths()
+        Dim j As Object = Parse("{""q"":[1,2],""a"":{""b"":[1,2,{""c"":""x""}]}}")
+        SetValueFromJSJson(j, "q[1]", "Q1")
+        Assert.Equal("[1,""Q1""]", GetStringFromJSJson(GetObjectFromJSJson(j, "q")))
+        SetValueFromJSJson(j, "r[0]", "R0")
+        Assert.Equal("[""R0""]", GetStringFromJSJson(GetObjectFromJSJson(j, "r")))
+        Dim o As Object = Nothing
+        SetValueFromJSJson(o, "[0]", "first")
+        Assert.Equal("[""first""]", GetStringFromJSJson(o))
+        SetValueFromJSJson(j, "q.1", "dot1")
+        SetValueFromJSJson(j, "q.5", "dot5")
+        Assert.Equal("[1,""dot1"",""dot5""]", GetStringFromJSJson(GetObjectFromJSJson(j, "q")))
+        Assert.Equal(2.0, GetValueFromJSJson(j, "a.b", 1))
+        Assert.Equal("{""c"":""x""}", GetStringFromJSJson(GetObjectFromJSJson(j, "a.b", 2)))
+    End Sub
 End Class

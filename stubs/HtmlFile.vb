@@ -36,6 +36,7 @@ Public Class ScriptObject
         Me.objValue = objValue
     End Sub
     Public Overrides Function TryInvokeMember(ByVal binder As InvokeMemberBinder, ByVal args() As Object, ByRef result As Object) As Boolean
+        ' CallByName(o, "k", VbGet) arrives here with no arguments and reads the key.
         Dim varMember As JsValue = objValue.Get(binder.Name)
         If TypeOf varMember Is Native.Function.Function Then
             Dim aryArgs(UBound(args)) As JsValue
@@ -45,10 +46,6 @@ Public Class ScriptObject
             varMember = objEngine.Invoke(varMember, objValue, aryArgs)
         End If
         result = FromScript(varMember)
-        Return True
-    End Function
-    Public Overrides Function TryGetMember(ByVal binder As GetMemberBinder, ByRef result As Object) As Boolean
-        result = FromScript(objValue.Get(binder.Name))
         Return True
     End Function
     Public Overrides Function TrySetMember(ByVal binder As SetMemberBinder, ByVal value As Object) As Boolean

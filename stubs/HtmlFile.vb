@@ -1,8 +1,6 @@
 ' Stand-in for the HtmlFile document and its script engine, which this machine lacks. Write runs the
 ' markup's <script> in the Jint engine with "document" as the object that script fills; a late-bound call
 ' on the document calls the function of that name on "document".
-Imports System.Runtime.InteropServices
-Imports System.Text.RegularExpressions
 
 <ProgId("HtmlFile")>
 Public Class HtmlFile

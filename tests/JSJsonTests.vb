@@ -1,13 +1,7 @@
-Imports System.IO
-
 Public Class JSJsonTests
-    Private Shared Function Parse(ByVal strJson As String) As Object
-        Return GetJSJsonFromString(strJson)
-    End Function
-
     <Fact>
     Public Sub ParsesJsonAndReportsInvalidText()
-        Assert.Equal("{""a"":[1,""x""]}", GetStringFromJSJson(Parse("{ ""a"" : [1, ""x""] }")))
+        Assert.Equal("{""a"":[1,""x""]}", GetStringFromJSJson(GetJSJsonFromString("{ ""a"" : [1, ""x""] }")))
         Assert.Null(GetJSJsonFromString(""))
         Assert.Null(GetJSJsonFromString(Nothing))
         Dim objError As New StringWriter()
@@ -23,7 +17,7 @@ Public Class JSJsonTests
 
     <Fact>
     Public Sub ReadsValuesByPath()
-        Dim j As Object = Parse("{""a"":{""b"":[1,2,{""c"":""x""}],""n"":null},""m"":[[5,6]]}")
+        Dim j As Object = GetJSJsonFromString("{""a"":{""b"":[1,2,{""c"":""x""}],""n"":null},""m"":[[5,6]]}")
         Assert.Equal("x", GetValueFromJSJson(j, "a.b[2].c"))
         Assert.Equal("x", GetValueFromJSJson(j, "a.b(2).c"))
         Assert.Equal(6.0, GetValueFromJSJson(j, "m[0](1)"))
@@ -38,7 +32,7 @@ Public Class JSJsonTests
 
     <Fact>
     Public Sub ReachesObjectsByPath()
-        Dim j As Object = Parse("{""a"":{""b"":[1,2,{""c"":""x""}]}}")
+        Dim j As Object = GetJSJsonFromString("{""a"":{""b"":[1,2,{""c"":""x""}]}}")
         Assert.Equal("{""c"":""x""}", GetStringFromJSJson(GetObjectFromJSJson(j, "a.b[2]")))
         Assert.Equal("{""c"":""x""}", GetStringFromJSJson(GetObjectFromJSJson(j, "a", "b(2)")))
         Assert.Null(GetObjectFromJSJson(j, "a.q"))
@@ -46,18 +40,18 @@ Public Class JSJsonTests
 
     <Fact>
     Public Sub ListsAndCountsKeys()
-        Dim j As Object = Parse("{""k"":1,""1"":2}")
+        Dim j As Object = GetJSJsonFromString("{""k"":1,""1"":2}")
         ' Object keys stay strings, digit-only ones too; array indices become numbers.
         Assert.Equal(New Object() {"1", "k"}, GetKeysFromJSJson(j))
-        Assert.Equal(New Object() {0.0, 1.0}, GetKeysFromJSJson(Parse("[7,8]")))
-        Assert.Empty(GetKeysFromJSJson(Parse("{}")))
+        Assert.Equal(New Object() {0.0, 1.0}, GetKeysFromJSJson(GetJSJsonFromString("[7,8]")))
+        Assert.Empty(GetKeysFromJSJson(GetJSJsonFromString("{}")))
         Assert.Equal(2, GetKeyCountFromJSJson(j))
-        Assert.Equal(3, GetKeyCountFromJSJson(Parse("[1,2,3]")))
+        Assert.Equal(3, GetKeyCountFromJSJson(GetJSJsonFromString("[1,2,3]")))
     End Sub
 
     <Fact>
     Public Sub TellsPropertiesAndArrays()
-        Dim j As Object = Parse("{""a"":[1,2]}")
+        Dim j As Object = GetJSJsonFromString("{""a"":[1,2]}")
         Assert.True(IsProperty(j, "a"))
         Assert.False(IsProperty(j, "b"))
         Assert.True(IsProperty(GetObjectFromJSJson(j, "a"), 1))
@@ -67,7 +61,7 @@ Public Class JSJsonTests
 
     <Fact>
     Public Sub DeletesPropertiesAndSplicesArrays()
-        Dim j As Object = Parse("{""a"":[""p"",""q"",""r""],""b"":1}")
+        Dim j As Object = GetJSJsonFromString("{""a"":[""p"",""q"",""r""],""b"":1}")
         DeleteProperty(j, "b")
         DeleteProperty(GetObjectFromJSJson(j, "a"), 1)
         DeleteProperty(j, "z")
@@ -80,27 +74,27 @@ Public Class JSJsonTests
         SetValueFromJSJson(j, "a.b", "v")
         SetValueFromJSJson(j, "a.c")
         SetValueFromJSJson(j, "a.n", 3)
-        Dim objChild As Object = Parse("{""x"":1}")
+        Dim objChild As Object = GetJSJsonFromString("{""x"":1}")
         SetValueFromJSJson(j, "o", objChild)
         SetValueFromJSJson(objChild, "y", True)
         Assert.Equal("{""a"":{""b"":""v"",""c"":{},""n"":3},""o"":{""x"":1,""y"":true}}", GetStringFromJSJson(j))
         ' Under an array parent an index not yet set is appended.
-        Dim objList As Object = Parse("{""q"":[1]}")
-        SetValueFromJSJson(objList, "q.4", Parse("{}"))
+        Dim objList As Object = GetJSJsonFromString("{""q"":[1]}")
+        SetValueFromJSJson(objList, "q.4", GetJSJsonFromString("{}"))
         Assert.Equal("{""q"":[1,{}]}", GetStringFromJSJson(objList))
     End Sub
 
     <Fact>
     Public Sub MergesObjects()
-        Dim j As Object = Parse("{""a"":1,""b"":2}")
-        Dim objResult As Object = ObjectAssign(j, Parse("{""b"":3,""c"":4}"))
+        Dim j As Object = GetJSJsonFromString("{""a"":1,""b"":2}")
+        Dim objResult As Object = ObjectAssign(j, GetJSJsonFromString("{""b"":3,""c"":4}"))
         Assert.Equal("{""a"":1,""b"":3,""c"":4}", GetStringFromJSJson(j))
         Assert.Equal(GetStringFromJSJson(j), GetStringFromJSJson(objResult))
     End Sub
 
     <Fact>
     Public Sub WritesJsonText()
-        Dim j As Object = Parse("{""t"":""あ漢A"",""q"":""x\""y""}")
+        Dim j As Object = GetJSJsonFromString("{""t"":""あ漢A"",""q"":""x\""y""}")
         Assert.Equal("{""t"":""\u3042\u6f22A"",""q"":""x\""y""}", GetStringFromJSJson(j))
         Assert.Equal("{" & vbLf & vbTab & """t"": ""あ漢A""," & vbLf & vbTab & """q"": ""x\""y""" & vbLf & "}", DebugJSJson(j))
     End Sub
@@ -114,7 +108,7 @@ Public Class JSJsonTests
 
     <Fact>
     Public Sub SetsIndexSegmentsAndTakesKeySubPaths()
-        Dim j As Object = Parse("{""q"":[1,2],""a"":{""b"":[1,2,{""c"":""x""}]}}")
+        Dim j As Object = GetJSJsonFromString("{""q"":[1,2],""a"":{""b"":[1,2,{""c"":""x""}]}}")
         SetValueFromJSJson(j, "q[1]", "Q1")
         Assert.Equal("[1,""Q1""]", GetStringFromJSJson(GetObjectFromJSJson(j, "q")))
         SetValueFromJSJson(j, "r[0]", "R0")

@@ -390,28 +390,28 @@ Public Module JSJson
     ''' <returns>キーの配列</returns>
     Public Function GetKeysFromJSJson(ByVal objJson As Object) As Object
         Try
-            Dim aryKey, gjJson As Object
+            Dim aryKey, varKeys As Object
             Dim i As Integer
             SyncLock JsonLock
                 InitHtmlFile()
-                gjJson = objDocument.getKeys(objJson)
+                varKeys = objDocument.getKeys(objJson)
                 ' No keys gives an empty array, and the loop below does not run.
-                If gjJson = "" Then
-                    gjJson = {}
+                If varKeys = "" Then
+                    varKeys = {}
                     aryKey = {}
                 Else
-                    gjJson = Split(CStr(gjJson), ",", -1, CompareMethod.Text)
-                    ReDim aryKey(UBound(gjJson))
+                    varKeys = Split(CStr(varKeys), ",", -1, CompareMethod.Text)
+                    ReDim aryKey(UBound(varKeys))
                 End If
-                For i = 0 To UBound(gjJson)
+                For i = 0 To UBound(varKeys)
                     ' Only unquoted keys can be numeric, so array indices become Double. Quoted
                     ' object keys, even digit-only ones, stay strings with the quotes removed.
-                    If IsNumeric(gjJson(i)) Then
-                        aryKey(i) = CDbl(gjJson(i))
-                    ElseIf gjJson(i) Like """*""" Then
-                        aryKey(i) = Mid(CStr(gjJson(i)), 2, gjJson(i).length - 2)
+                    If IsNumeric(varKeys(i)) Then
+                        aryKey(i) = CDbl(varKeys(i))
+                    ElseIf varKeys(i) Like """*""" Then
+                        aryKey(i) = Mid(CStr(varKeys(i)), 2, varKeys(i).length - 2)
                     Else
-                        aryKey(i) = gjJson(i)
+                        aryKey(i) = varKeys(i)
                     End If
                 Next
                 Return aryKey

@@ -506,22 +506,22 @@ Public Module JSJson
     Private Function SetValueSingleFromJSJson(ByVal objJson As Object, ByVal varKey As Object, Optional ByVal varValue As Object = Nothing) As Object
         Try
             Dim i As Integer
-            Dim j As Object
+            Dim objTarget As Object
             SyncLock JsonLock
                 InitHtmlFile()
-                j = objJson
+                objTarget = objJson
                 If Not IsArray(varKey) Then
                     ' With a single key, the new child is returned only when no value was given,
                     ' so the caller can descend into it. Otherwise Nothing is returned.
-                    j = objDocument.setValue(j, varKey, varValue)
+                    objTarget = objDocument.setValue(objTarget, varKey, varValue)
                     If varValue Is Nothing Then
-                        If IsProperty(j, varKey) Then
-                            j = CallByName(j, CStr(varKey), VbGet)
+                        If IsProperty(objTarget, varKey) Then
+                            objTarget = CallByName(objTarget, CStr(varKey), VbGet)
                         Else
-                            j = Nothing
+                            objTarget = Nothing
                         End If
                     Else
-                        j = Nothing
+                        objTarget = Nothing
                     End If
                 Else
                     For i = 0 To UBound(varKey)
@@ -530,23 +530,23 @@ Public Module JSJson
                         If varKey(i) IsNot Nothing Then
                             If i = UBound(varKey) Then
                                 ' Only the last key gets the value or {}; earlier keys get [].
-                                j = objDocument.setValue2(j, varKey(i), varValue)
+                                objTarget = objDocument.setValue2(objTarget, varKey(i), varValue)
                             Else
-                                j = objDocument.setValue1(j, varKey(i))
+                                objTarget = objDocument.setValue1(objTarget, varKey(i))
                             End If
                             If varValue Is Nothing Or i < UBound(varKey) Then
-                                If IsProperty(j, varKey(i)) Then
-                                    j = CallByName(j, CStr(varKey(i)), VbGet)
+                                If IsProperty(objTarget, varKey(i)) Then
+                                    objTarget = CallByName(objTarget, CStr(varKey(i)), VbGet)
                                 Else
-                                    j = Nothing
+                                    objTarget = Nothing
                                 End If
                             Else
-                                j = Nothing
+                                objTarget = Nothing
                             End If
                         End If
                     Next
                 End If
-                Return j
+                Return objTarget
             End SyncLock
         Catch ex As Exception
             Startup.ExceptionHandling(ex, "", True)

@@ -719,16 +719,15 @@ Public Module JSJson
         If ticks < 31536000000 Then
             Return New Date(0).AddMilliseconds(ticks)
         Else
-            ' 621355968000000000 is the DateTime tick count at 1970-01-01 00:00, and one
-            ' millisecond is 10000 ticks. For example, 86400000 gives 1970-01-02. Kind is
-            ' Unspecified and no UTC conversion is made.
-            Return New Date(621355968000000000 + ticks * 10000)
+            ' 621355968000000000 is the DateTime tick count at 1970-01-01 00:00. For example,
+            ' 86400000 gives 1970-01-02. Kind is Unspecified and no UTC conversion is made.
+            Return New Date(621355968000000000 + ticks * TimeSpan.TicksPerMillisecond)
         End If
     End Function
     Public Function DateTimeToJsTicks(ByVal dt As Date) As Long
         ' For example, 1970-01-02 gives 864000000000 ticks / 10000 = 86400000. "/" divides as
         ' Double, so a part millisecond is rounded to a whole one when stored as Long. dt.Kind is
         ' ignored.
-        Return (dt.Ticks - 621355968000000000) / 10000
+        Return (dt.Ticks - 621355968000000000) / TimeSpan.TicksPerMillisecond
     End Function
 End Module
